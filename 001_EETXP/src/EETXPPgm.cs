@@ -50,6 +50,7 @@ namespace EETXP
                 HOTLINE_FILE = "EETXP.HTL";
                 PRODUCTION_URL = "https://prod.eet.cz:443/eet/services/EETServiceSOAP/v3";
                 PLAYGROUND_URL = "https://pg.eet.cz/eet/services/EETServiceSOAP/v3";
+                if (Environment.GetEnvironmentVariable("EET_URL") != null) PRODUCTION_URL = PLAYGROUND_URL = Environment.GetEnvironmentVariable("EET_URL");
 
                 List<ReqLibrary> reqLibrary = new List<ReqLibrary>
                 {

@@ -208,9 +208,12 @@ Public Class MYCRYPTO
     Public ReadOnly Property GetRSAEnh As System.Security.Cryptography.RSACryptoServiceProvider
         Get
             ' The key container is reopened with the provider type and name of a default
-            ' RSACryptoServiceProvider, so SignHash accepts SHA-256. DirectCast throws if the
-            ' private key is not an RSA CSP key.
+            ' RSACryptoServiceProvider, so SignHash accepts SHA-256. A key with no container to
+            ' reopen (Mono gives none, from a .p12 file or its store) signs as it is, since an
+            ' empty name would open a fresh random key. DirectCast throws if the private key is
+            ' not an RSA CSP key.
             Dim rsaPrivKey = DirectCast(certForEET.PrivateKey, RSACryptoServiceProvider)
+            If rsaPrivKey.CspKeyContainerInfo.KeyContainerName = "" Then Return rsaPrivKey
             Dim rsaPubKey As RSACryptoServiceProvider = New RSACryptoServiceProvider
 
             Dim csp As CspKeyContainerInfo = rsaPubKey.CspKeyContainerInfo
