@@ -264,6 +264,7 @@ namespace EETXP
                 Setup.PlayGround = (sr.ReadLine().ToUpper() == "PG" ? true : false);
                 /* Zbyle radky odesilane data */
                 Setup.Trzba = sr.ReadToEnd();
+                sr.Close();
                 // The remaining lines are joined into one line, so every key="value" pair can be
                 // searched in a single string.
                 Setup.Trzba = Setup.Trzba.Replace("\r\n", " ");    //je to jednoradkovy retezec, ale dochazelo ke zbytecnemu tezeni VFP, tudiz preventivne osetrem
@@ -325,46 +326,46 @@ namespace EETXP
                 /* celk_trzba */
                 string re10 = "celk_trzba=\\\"([^\\\"]*)\\\"";
                 Match m10 = Regex.Match(Setup.Trzba, re10, RegexOptions.IgnoreCase);
-                // Amounts use a dot as the decimal separator, and a sign is not allowed. A missing
-                // or unparsable value leaves the previous Setup value unchanged instead of setting
-                // zero. pom_decimal is reset after each field.
-                if (Decimal.TryParse(m10.Groups[1].Value, NumberStyles.AllowDecimalPoint, new CultureInfo("en-US"), out pom_decimal)) Setup.CelkovaTrzba = pom_decimal;
+                // Amounts use a dot as the decimal separator and may carry a leading sign, as a
+                // refund does. A missing or unparsable value leaves the previous Setup value
+                // unchanged instead of setting zero. pom_decimal is reset after each field.
+                if (Decimal.TryParse(m10.Groups[1].Value, NumberStyles.AllowDecimalPoint | NumberStyles.AllowLeadingSign, new CultureInfo("en-US"), out pom_decimal)) Setup.CelkovaTrzba = pom_decimal;
                 pom_decimal = 0;
 
                 /* zakl_dan1 */
                 string re11 = "zakl_dan1=\\\"([^\\\"]*)\\\"";
                 Match m11 = Regex.Match(Setup.Trzba, re11, RegexOptions.IgnoreCase);
-                if (Decimal.TryParse(m11.Groups[1].Value, NumberStyles.AllowDecimalPoint, new CultureInfo("en-US"), out pom_decimal)) Setup.ZaklDan1 = pom_decimal;
+                if (Decimal.TryParse(m11.Groups[1].Value, NumberStyles.AllowDecimalPoint | NumberStyles.AllowLeadingSign, new CultureInfo("en-US"), out pom_decimal)) Setup.ZaklDan1 = pom_decimal;
                 pom_decimal = 0;
 
                 /* dan1 */
                 string re12 = "[^_]dan1=\\\"([^\\\"]*)\\\"";
                 Match m12 = Regex.Match(Setup.Trzba, re12, RegexOptions.IgnoreCase);
-                if (Decimal.TryParse(m12.Groups[1].Value, NumberStyles.AllowDecimalPoint, new CultureInfo("en-US"), out pom_decimal)) Setup.Dan1 = pom_decimal;
+                if (Decimal.TryParse(m12.Groups[1].Value, NumberStyles.AllowDecimalPoint | NumberStyles.AllowLeadingSign, new CultureInfo("en-US"), out pom_decimal)) Setup.Dan1 = pom_decimal;
                 pom_decimal = 0;
 
                 /* zakl_dan2 */
                 string re13 = "zakl_dan2=\\\"([^\\\"]*)\\\"";
                 Match m13 = Regex.Match(Setup.Trzba, re13, RegexOptions.IgnoreCase);
-                if (Decimal.TryParse(m13.Groups[1].Value, NumberStyles.AllowDecimalPoint, new CultureInfo("en-US"), out pom_decimal)) Setup.ZaklDan2 = pom_decimal;
+                if (Decimal.TryParse(m13.Groups[1].Value, NumberStyles.AllowDecimalPoint | NumberStyles.AllowLeadingSign, new CultureInfo("en-US"), out pom_decimal)) Setup.ZaklDan2 = pom_decimal;
                 pom_decimal = 0;
 
                 /* dan2 */
                 string re14 = "[^_]dan2=\\\"([^\\\"]*)\\\"";
                 Match m14 = Regex.Match(Setup.Trzba, re14, RegexOptions.IgnoreCase);
-                if (Decimal.TryParse(m14.Groups[1].Value, NumberStyles.AllowDecimalPoint, new CultureInfo("en-US"), out pom_decimal)) Setup.Dan2 = pom_decimal;
+                if (Decimal.TryParse(m14.Groups[1].Value, NumberStyles.AllowDecimalPoint | NumberStyles.AllowLeadingSign, new CultureInfo("en-US"), out pom_decimal)) Setup.Dan2 = pom_decimal;
                 pom_decimal = 0;
 
                 /* zakl_dan3 */
                 string re15 = "zakl_dan3=\\\"([^\\\"]*)\\\"";
                 Match m15 = Regex.Match(Setup.Trzba, re15, RegexOptions.IgnoreCase);
-                if (Decimal.TryParse(m15.Groups[1].Value, NumberStyles.AllowDecimalPoint, new CultureInfo("en-US"), out pom_decimal)) Setup.ZaklDan3 = pom_decimal;
+                if (Decimal.TryParse(m15.Groups[1].Value, NumberStyles.AllowDecimalPoint | NumberStyles.AllowLeadingSign, new CultureInfo("en-US"), out pom_decimal)) Setup.ZaklDan3 = pom_decimal;
                 pom_decimal = 0;
 
                 /* dan3 */
                 string re16 = "[^_]dan3=\\\"([^\\\"]*)\\\"";
                 Match m16 = Regex.Match(Setup.Trzba, re16, RegexOptions.IgnoreCase);
-                if (Decimal.TryParse(m16.Groups[1].Value, NumberStyles.AllowDecimalPoint, new CultureInfo("en-US"), out pom_decimal)) Setup.Dan3 = pom_decimal;
+                if (Decimal.TryParse(m16.Groups[1].Value, NumberStyles.AllowDecimalPoint | NumberStyles.AllowLeadingSign, new CultureInfo("en-US"), out pom_decimal)) Setup.Dan3 = pom_decimal;
                 pom_decimal = 0;
 
                 /* rezim */
@@ -378,43 +379,43 @@ namespace EETXP
                 /* zakl_nepodl_dph */
                 string re18 = "zakl_nepodl_dph=\\\"([^\\\"]*)\\\"";
                 Match m18 = Regex.Match(Setup.Trzba, re18, RegexOptions.IgnoreCase);
-                if (Decimal.TryParse(m18.Groups[1].Value, NumberStyles.AllowDecimalPoint, new CultureInfo("en-US"), out pom_decimal)) Setup.ZakladNepodlehaDPH = pom_decimal;
+                if (Decimal.TryParse(m18.Groups[1].Value, NumberStyles.AllowDecimalPoint | NumberStyles.AllowLeadingSign, new CultureInfo("en-US"), out pom_decimal)) Setup.ZakladNepodlehaDPH = pom_decimal;
                 pom_decimal = 0;
 
                 /* cest_sluz */
                 string re19 = "cest_sluz=\\\"([^\\\"]*)\\\"";
                 Match m19 = Regex.Match(Setup.Trzba, re19, RegexOptions.IgnoreCase);
-                if (Decimal.TryParse(m19.Groups[1].Value, NumberStyles.AllowDecimalPoint, new CultureInfo("en-US"), out pom_decimal)) Setup.CestovniSluzby = pom_decimal;
+                if (Decimal.TryParse(m19.Groups[1].Value, NumberStyles.AllowDecimalPoint | NumberStyles.AllowLeadingSign, new CultureInfo("en-US"), out pom_decimal)) Setup.CestovniSluzby = pom_decimal;
                 pom_decimal = 0;
 
                 /* pouzit_zboz1 */
                 string re20 = "pouzit_zboz1=\\\"([^\\\"]*)\\\"";
                 Match m20 = Regex.Match(Setup.Trzba, re20, RegexOptions.IgnoreCase);
-                if (Decimal.TryParse(m20.Groups[1].Value, NumberStyles.AllowDecimalPoint, new CultureInfo("en-US"), out pom_decimal)) Setup.PouziteZbozi1 = pom_decimal;
+                if (Decimal.TryParse(m20.Groups[1].Value, NumberStyles.AllowDecimalPoint | NumberStyles.AllowLeadingSign, new CultureInfo("en-US"), out pom_decimal)) Setup.PouziteZbozi1 = pom_decimal;
                 pom_decimal = 0;
 
                 /* pouzit_zboz2 */
                 string re21 = "pouzit_zboz2=\\\"([^\\\"]*)\\\"";
                 Match m21 = Regex.Match(Setup.Trzba, re21, RegexOptions.IgnoreCase);
-                if (Decimal.TryParse(m21.Groups[1].Value, NumberStyles.AllowDecimalPoint, new CultureInfo("en-US"), out pom_decimal)) Setup.PouziteZbozi2 = pom_decimal;
+                if (Decimal.TryParse(m21.Groups[1].Value, NumberStyles.AllowDecimalPoint | NumberStyles.AllowLeadingSign, new CultureInfo("en-US"), out pom_decimal)) Setup.PouziteZbozi2 = pom_decimal;
                 pom_decimal = 0;
 
                 /* pouzit_zboz3 */
                 string re22 = "pouzit_zboz3=\\\"([^\\\"]*)\\\"";
                 Match m22 = Regex.Match(Setup.Trzba, re22, RegexOptions.IgnoreCase);
-                if (Decimal.TryParse(m22.Groups[1].Value, NumberStyles.AllowDecimalPoint, new CultureInfo("en-US"), out pom_decimal)) Setup.PouziteZbozi3 = pom_decimal;
+                if (Decimal.TryParse(m22.Groups[1].Value, NumberStyles.AllowDecimalPoint | NumberStyles.AllowLeadingSign, new CultureInfo("en-US"), out pom_decimal)) Setup.PouziteZbozi3 = pom_decimal;
                 pom_decimal = 0;
 
                 /* urceno_cerp_zuct */
                 string re23 = "urceno_cerp_zuct=\\\"([^\\\"]*)\\\"";
                 Match m23 = Regex.Match(Setup.Trzba, re23, RegexOptions.IgnoreCase);
-                if (Decimal.TryParse(m23.Groups[1].Value, NumberStyles.AllowDecimalPoint, new CultureInfo("en-US"), out pom_decimal)) Setup.UrcenoCerpZuct = pom_decimal;
+                if (Decimal.TryParse(m23.Groups[1].Value, NumberStyles.AllowDecimalPoint | NumberStyles.AllowLeadingSign, new CultureInfo("en-US"), out pom_decimal)) Setup.UrcenoCerpZuct = pom_decimal;
                 pom_decimal = 0;
 
                 /* cerp_zuct */
                 string re24 = "[^_]cerp_zuct=\\\"([^\\\"]*)\\\"";
                 Match m24 = Regex.Match(Setup.Trzba, re24, RegexOptions.IgnoreCase);
-                if (Decimal.TryParse(m24.Groups[1].Value, NumberStyles.AllowDecimalPoint, new CultureInfo("en-US"), out pom_decimal)) Setup.CerpZuct = pom_decimal;
+                if (Decimal.TryParse(m24.Groups[1].Value, NumberStyles.AllowDecimalPoint | NumberStyles.AllowLeadingSign, new CultureInfo("en-US"), out pom_decimal)) Setup.CerpZuct = pom_decimal;
             }
             catch (Exception ex)
             {

@@ -40,6 +40,7 @@ Module MAINMODULE
                 ' Fields are separated by vertical tabs. Fields 0 to 3 are output file,
                 ' certificate file, password and mode, and everything after them is the sale text.
                 Dim szParams As String() = _parSR.ReadToEnd.Split(szDelim)
+                _parSR.Close()
                 fileOutput = szParams(0)
                 fileCertEET = szParams(1)
                 passwordEET = szParams(2)
@@ -63,6 +64,7 @@ Module MAINMODULE
                 passwordEET = _parSR.ReadLine
                 isPlayGround = UCase(_parSR.ReadLine).IndexOf("PG") <> -1
                 txtTrzba = _parSR.ReadToEnd.Replace(vbCrLf, " ")
+                _parSR.Close()
                 ' An empty sale only checks that a certificate is installed, and it skips the date
                 ' step below.
                 If Trim(txtTrzba) = "" Then
@@ -79,7 +81,7 @@ Module MAINMODULE
             ' The date is parsed with the current culture and written back in ISO form with a UTC
             ' offset (zzz).
             repackDatTrzby = datTrzby.ToString("yyyy-MM-ddTHH:mm:sszzz")
-            rgx = New Regex(pattern)
+            rgx = New Regex(pattern, RegexOptions.IgnoreCase)
             txtTrzba = rgx.Replace(txtTrzba, "dat_trzby=""" + repackDatTrzby + """")
 
             ' onLine is True exactly when the sale contains ON_LINE="FALSE" in any case. Then the
@@ -158,8 +160,8 @@ Module MAINMODULE
         Catch ex As Exception When ex.Message = MYERRORS.MinDataErr
             eMSG = "Data neobsahuji vsechny povinne udaje."
         Catch ex As Exception When ex.Message = MYERRORS.CertificateTestOK
-            ' In certificate-test mode success also arrives as an exception, because no
-            ' certificate is loaded.
+            ' In certificate-test mode success also arrives as an exception, so no sale is
+            ' signed or sent.
             eMSG = "Certifikat pro EET je nainstalovan."
         Catch ex As Exception When ex.Message = MYERRORS.CertificateNotFound
             eMSG = "Certifikat pro EET neni nainstalovan."
@@ -266,6 +268,7 @@ Public Class MYCRYPTO
         End Try
 
         If IsNothing(certForEET) Then Throw New ApplicationException(eEET)
+        If jenTestCertifikátu Then Throw New ApplicationException(MYERRORS.CertificateTestOK)
     End Sub
 
     Public Sub FindImplEETCert()
