@@ -52,13 +52,12 @@ namespace EETXP
                 PLAYGROUND_URL = "https://pg.eet.cz/eet/services/EETServiceSOAP/v3";
                 if (Environment.GetEnvironmentVariable("EET_URL") != null) PRODUCTION_URL = PLAYGROUND_URL = Environment.GetEnvironmentVariable("EET_URL");
 
-                List<ReqLibrary> reqLibrary = new List<ReqLibrary>
+                RequiredLibrariesList = new List<ReqLibrary>
                 {
                     new ReqLibrary { RequiredVersion = "2.0.6108.2", LibName = "Rebex.Common.dll" },
                     new ReqLibrary { RequiredVersion = "3.0.6108.2", LibName = "Rebex.Networking.dll" },
                     new ReqLibrary { RequiredVersion = "1.0.6108.2", LibName = "Rebex.Http.dll" }
                 };
-                RequiredLibrariesList = reqLibrary;
                 LibrariesForDownload = new List<String>();
 
                 Assembly assembly = null;
@@ -101,16 +100,16 @@ namespace EETXP
                     {
                         if (MessageBox.Show(string.Format("Před prvním spuštěním programu je třeba doinstalovat nezbytné komponenty.\nChcete spustit instalaci nyní?"), "Účto EET XP", MessageBoxButtons.YesNo, MessageBoxIcon.Question) == DialogResult.Yes)
                         {
-                            ProcessStartInfo p2 = new ProcessStartInfo(SETUP_FILE, "/DIR=" + Application.StartupPath);
-                            Process.Start(p2);
+                            ProcessStartInfo installer = new ProcessStartInfo(SETUP_FILE, "/DIR=" + Application.StartupPath);
+                            Process.Start(installer);
                         }
                     }
                     else
                     {
                         if (MessageBox.Show(string.Format("Byly nalezeny starší verze knihoven, než které jsou nezbytné ke spuštění programu.\nChcete spustit instalaci nyní?"), "Účto EET XP", MessageBoxButtons.YesNo, MessageBoxIcon.Question) == DialogResult.Yes)
                         {
-                            ProcessStartInfo p2 = new ProcessStartInfo(SETUP_FILE, "/DIR=" + Application.StartupPath);
-                            Process.Start(p2);
+                            ProcessStartInfo installer = new ProcessStartInfo(SETUP_FILE, "/DIR=" + Application.StartupPath);
+                            Process.Start(installer);
                         }
                     }
                     
@@ -196,8 +195,8 @@ namespace EETXP
                 // The amount is written with two decimals and a dot, so 1234.5 becomes "1234.50".
                 if (!Setup.OnLine)
                 {
-                    string xml_data = Setup.DicPoplatnik + "|" + Setup.IdProvoz + "|" + Setup.IdPokladna + "|" + Setup.CisloDokladu + "|" + Setup.DatumTrzby + "|" + Setup.CelkovaTrzba.ToString("F2", CultureInfo.InvariantCulture).Trim();
-                    string s_crypto = eet.Crypto(xml_data);
+                    string pkp_data = Setup.DicPoplatnik + "|" + Setup.IdProvoz + "|" + Setup.IdPokladna + "|" + Setup.CisloDokladu + "|" + Setup.DatumTrzby + "|" + Setup.CelkovaTrzba.ToString("F2", CultureInfo.InvariantCulture).Trim();
+                    string s_crypto = eet.Crypto(pkp_data);
                     if (s_crypto != "0")
                     {
                         MessageBox.Show(String.Format("Chyba:\n{0}", s_crypto), "Účto EETXP - chyba", MessageBoxButtons.OK, MessageBoxIcon.Error);
@@ -261,7 +260,7 @@ namespace EETXP
                 /* Treti radek - heslo k CRT */
                 Setup.CertPassword = sr.ReadLine();
                 /* Ctvrtym radkem pozadavek na pouziti ostre EET verze nebo playground */
-                Setup.PlayGround = (sr.ReadLine().ToUpper() == "PG" ? true : false);
+                Setup.PlayGround = sr.ReadLine().ToUpper() == "PG";
                 /* Zbyle radky odesilane data */
                 Setup.Trzba = sr.ReadToEnd();
                 sr.Close();
@@ -276,10 +275,9 @@ namespace EETXP
 
                 // If dat_trzby is absent, the group value is empty and Parse throws, which ends
                 // the program. The parsed date is written back as ISO 8601 with its offset.
-                DateTime sDatumTrzby = DateTime.Parse(m1.Groups[1].Value);
+                DateTime datumTrzby = DateTime.Parse(m1.Groups[1].Value);
 
-                string datumTrzby = sDatumTrzby.ToString("yyyy-MM-ddTHH:mm:sszzz");
-                Setup.DatumTrzby = datumTrzby;
+                Setup.DatumTrzby = datumTrzby.ToString("yyyy-MM-ddTHH:mm:sszzz");
 
                 /* prvni_zaslani */
                 string re2 = "prvni_zaslani=\\\"([^\\\"]*)\\\"";
@@ -592,7 +590,7 @@ namespace EETXP
                 LineCount = File.ReadAllLines(filename).Count();
                 // A framework-only test request is an input file with at most one line, holding
                 // just the output path. Any second line means a full sale follows.
-                frm_only = (LineCount > 1 ? 0 : 1) != 0;
+                frm_only = LineCount <= 1;
                 TEST_MODE_ONLY = frm_only;
             }
             catch (Exception ex)
@@ -615,7 +613,7 @@ namespace EETXP
         //----------------------------------------------------------------------------
         private static Boolean LibraryExists(String filename)
         {
-            return File.Exists(filename) ? true : false;
+            return File.Exists(filename);
         }
 
 
