@@ -24,7 +24,7 @@ Module MAINMODULE
 
     Private fileOutput, txtTrzba As String
     Public jenTestCertifikátu As Boolean = False
-    Private onLine As Boolean
+    Private offLine As Boolean
 
     Public fileCertEET, passwordEET As String
     Public isPlayGround, fromFM As Boolean, myEET As EET, myCrypto As MYCRYPTO
@@ -84,9 +84,9 @@ Module MAINMODULE
             rgx = New Regex(pattern, RegexOptions.IgnoreCase)
             txtTrzba = rgx.Replace(txtTrzba, "dat_trzby=""" + repackDatTrzby + """")
 
-            ' onLine is True exactly when the sale contains ON_LINE="FALSE" in any case. Then the
+            ' offLine is True exactly when the sale contains ON_LINE="FALSE" in any case. Then the
             ' codes are only computed locally and nothing is sent.
-            onLine = txtTrzba.ToUpper.Contains("ON_LINE=""FALSE""")
+            offLine = txtTrzba.ToUpper.Contains("ON_LINE=""FALSE""")
 
         Catch ex As FileNotFoundException
             Throw New ApplicationException(MYERRORS.ParametersFileNotFound)
@@ -136,7 +136,7 @@ Module MAINMODULE
 
                 myEET = New EET(txtTrzba, myCrypto)
                 With myEET
-                    If onLine Then
+                    If offLine Then
                         .Compute_PKP_BKP()
                         WriteResult(String.Format("{0}{1}{0}{0}{0}{0}{0}{2}", Environment.NewLine, .GetClearBKP, .GetPKP2Lines))
                     Else
@@ -216,9 +216,9 @@ Public Class MYCRYPTO
             ' not an RSA CSP key.
             Dim rsaPrivKey = DirectCast(certForEET.PrivateKey, RSACryptoServiceProvider)
             If rsaPrivKey.CspKeyContainerInfo.KeyContainerName = "" Then Return rsaPrivKey
-            Dim rsaPubKey As RSACryptoServiceProvider = New RSACryptoServiceProvider
+            Dim defaultRsa As RSACryptoServiceProvider = New RSACryptoServiceProvider
 
-            Dim csp As CspKeyContainerInfo = rsaPubKey.CspKeyContainerInfo
+            Dim csp As CspKeyContainerInfo = defaultRsa.CspKeyContainerInfo
             Dim cp = New CspParameters(csp.ProviderType, csp.ProviderName, rsaPrivKey.CspKeyContainerInfo.KeyContainerName)
             Dim rsa = New RSACryptoServiceProvider(cp)
 
@@ -239,17 +239,17 @@ Public Class MYCRYPTO
 
     Public ReadOnly Property GetSHA1(ByVal _data As Byte()) As Byte()
         Get
-            Dim byteConverter As SHA1CryptoServiceProvider
-            byteConverter = New SHA1CryptoServiceProvider()
-            Return byteConverter.ComputeHash(_data)
+            Dim sha1Provider As SHA1CryptoServiceProvider
+            sha1Provider = New SHA1CryptoServiceProvider()
+            Return sha1Provider.ComputeHash(_data)
         End Get
     End Property
 
     Public ReadOnly Property GetSHA256(ByVal _data As Byte()) As Byte()
         Get
-            Dim byteConverter As SHA256CryptoServiceProvider
-            byteConverter = New SHA256CryptoServiceProvider()
-            Return byteConverter.ComputeHash(_data)
+            Dim sha256Provider As SHA256CryptoServiceProvider
+            sha256Provider = New SHA256CryptoServiceProvider()
+            Return sha256Provider.ComputeHash(_data)
         End Get
     End Property
 
